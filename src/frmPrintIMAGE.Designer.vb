@@ -2,6 +2,12 @@
 Partial Class frmPrintIMAGE
     Inherits System.Windows.Forms.Form
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+        Form_Initialize_Renamed()
+    End Sub
+
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

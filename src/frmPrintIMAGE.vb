@@ -217,7 +217,7 @@ ErrHandler:
             Dim pageRangeTo As Integer
             pageTypesToPrint = CInt(GetSetting(Global_Renamed.m_appTitle, Global_Renamed.m_section, "ImagePageTypes", CStr(0)))
             pageRangeFrom = CInt(GetSetting(Global_Renamed.m_appTitle, Global_Renamed.m_section, "ImagePageFrom", CStr(0)))
-            pageRangeTo = CInt(GetSetting(Global_Renamed.m_appTitle, Global_Renamed.m_section, "ImagePageFrom", CStr(0)))
+            pageRangeTo = CInt(GetSetting(Global_Renamed.m_appTitle, Global_Renamed.m_section, "ImagePageTo", CStr(0)))
 
             ' A value of 1 selects odd pages, and any other non-zero value selects even pages.
             If pageTypesToPrint <> 0 Then
