@@ -58,6 +58,7 @@ Namespace Gnostice.Printer
         Public Property PageSelection As New Core.Printer.PageSelection
 
         Private m_image As Image
+        Private m_pageDimension As FrameDimension
         Private m_pageNumbers As List(Of Integer)
         Private m_nextPage As Integer
 
@@ -72,8 +73,8 @@ Namespace Gnostice.Printer
         ''' Prints one page for each selected page of the image.
         ''' </summary>
         Public Sub Print(ByVal name As String)
-            Dim pageCount As Integer = m_image.GetFrameCount(New FrameDimension(m_image.FrameDimensionsList(0)))
-            m_pageNumbers = Enumerable.Range(1, pageCount).Where(AddressOf PageSelection.Includes).ToList()
+            m_pageDimension = New FrameDimension(m_image.FrameDimensionsList(0))
+            m_pageNumbers = Enumerable.Range(1, m_image.GetFrameCount(m_pageDimension)).Where(AddressOf PageSelection.Includes).ToList()
             m_nextPage = 0
             PrintDocument.DocumentName = name
             AddHandler PrintDocument.PrintPage, AddressOf PrintPage
@@ -88,7 +89,7 @@ Namespace Gnostice.Printer
         ''' Draws the next selected page inside the margin bounds, turned, scaled and placed as set.
         ''' </summary>
         Private Sub PrintPage(ByVal sender As Object, ByVal e As PrintPageEventArgs)
-            m_image.SelectActiveFrame(New FrameDimension(m_image.FrameDimensionsList(0)), m_pageNumbers(m_nextPage) - 1)
+            m_image.SelectActiveFrame(m_pageDimension, m_pageNumbers(m_nextPage) - 1)
             Dim area As Rectangle = e.MarginBounds
             ' The image's size in hundredths of an inch, the printer's page unit.
             Dim size As New SizeF(m_image.Width * 100.0F / m_image.HorizontalResolution, m_image.Height * 100.0F / m_image.VerticalResolution)
