@@ -68,7 +68,7 @@ Friend Class frmPrintIMAGE
         printImage.Print(imagePathName)
 
         iSection = 22
-        ' The document is closed and disposed only after a successful print.
+        ' The document is closed and disposed here after a print, and in the handler after an error.
         printImage.CloseDocument()
 
         printImage.Dispose()
@@ -82,6 +82,11 @@ Friend Class frmPrintIMAGE
         Return True
 
 ErrHandler:
+
+        If Not printImage Is Nothing Then
+            printImage.CloseDocument()
+            printImage.Dispose()
+        End If
 
         Const userResps As Microsoft.VisualBasic.MsgBoxStyle = MsgBoxStyle.OkCancel
         Dim msg As String
@@ -130,6 +135,7 @@ ErrHandler:
     Public Function ProPrintImage(ByVal imagePathName As String) As Boolean
 
         Dim functionReturnValue As Boolean
+        Dim printImage As Gnostice.Printer.DocumentPrinter = Nothing
 
         Try
 
@@ -139,7 +145,6 @@ ErrHandler:
 
             Dim offsetHardMargins As Boolean
 
-            Dim printImage As Gnostice.Printer.DocumentPrinter
             Dim myPageSettings As PageSettings
             Dim myPrinterSettings As PrinterSettings
             Dim pagePlacement As Gnostice.Core.Printer.PagePosition
@@ -290,6 +295,11 @@ ErrHandler:
             functionReturnValue = True
 
         Catch ex As Exception
+            If Not printImage Is Nothing Then
+                printImage.CloseDocument()
+                printImage.Dispose()
+            End If
+
             Dim msg As String = ex.Message
             ' Each inner exception is added on its own line, so the log shows the whole chain.
             Do While Not ex.InnerException Is Nothing
